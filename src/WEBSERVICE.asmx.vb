@@ -62,7 +62,8 @@ Public Class WebService1
 
             DA.Fill(dt)
         Catch ex As SqlException
-            HttpContext.Current.Response.Write("SQL Error!!!")
+            WriteLog(Server.MapPath("~\Log_Details\XMLLogFile.txt"), "SQL Error!!! " & ex.Message)
+            Throw
         Finally
             SQLConn.Close()
         End Try
@@ -131,7 +132,9 @@ Public Class WebService1
             Console.WriteLine(message)
             sw.Close()
         Catch ex As Exception
-            WriteLog(Server.MapPath("~\Log_Details\ErrorLogFile.txt"), "Error Log: " & ex.Message)
+            If filename <> Server.MapPath("~\Log_Details\ErrorLogFile.txt") Then
+                WriteLog(Server.MapPath("~\Log_Details\ErrorLogFile.txt"), "Error Log: " & ex.Message)
+            End If
         End Try
     End Sub
 
@@ -280,6 +283,7 @@ Skip_fnc_Process_SOAP:
                 End While
 
             Catch ex As Exception
+                SQLConn.Close()
                 Throw New Exception("IsDREnrolledLookUp: " + X_DATA.Element("MAC").Value + " : " + ex.Message)
             Finally
                 If Not ReadCheckDREnrollDR Is Nothing Then
@@ -322,7 +326,7 @@ Skip_fnc_Process_SOAP:
                     ReadDREventDR = ReadDRCmd.ExecuteReader()
 
                     While (ReadDREventDR.Read())
-                        If Not ReadDREventDR.Item("DR_Start_DateTime").Equals(DBNull.Value) Then
+                        If Not ReadDREventDR.Item("DR_Start_DateTime").Equals(DBNull.Value) And Not ReadDREventDR.Item("DR_End_DateTime").Equals(DBNull.Value) Then
 
                             If DateTime.Now >= ReadDREventDR.Item("DR_Start_DateTime") And DateTime.Now <= ReadDREventDR.Item("DR_End_DateTime") Then
 
@@ -399,6 +403,7 @@ Skip_fnc_Process_SOAP:
                     End If
 
                 Catch ex As Exception
+                    SQLConn.Close()
                     Throw New Exception("DR_Start_DateTime LookUp: " + X_DATA.Element("MAC").Value + " : " + ex.Message)
                 Finally
                     If Not ReadDREventDR Is Nothing Then

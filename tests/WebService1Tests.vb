@@ -134,6 +134,12 @@ Public Class WebService1Tests
         log = LogOf(Sub() answer = app.ProcessDemandResponse(<REPORT><DATA><METER_ID>W-9</METER_ID><MODEL>WEM-IO</MODEL><MAC><%= "out-" & run %></MAC><IP>192.0.2.12</IP><VER>1</VER><R1>2</R1><R2>2</R2><ZONE_ID><%= "zone-" & run %></ZONE_ID><REC/></DATA></REPORT>.ToString()))
         Assert.StartsWith(" SUCCESS: MeterID: W-9", answer)
         Assert.DoesNotContain("Found:", log)
+
+        ' While another request holds both log files, the lines are lost but the report is still processed.
+        Using held As New FileStream(LogFile, FileMode.Open, FileAccess.Read, FileShare.None), heldErrors As New FileStream("/Log_Details/ErrorLogFile.txt", FileMode.OpenOrCreate, FileAccess.Read, FileShare.None)
+            answer = app.ProcessDemandResponse(<REPORT><DATA><METER_ID>W-10</METER_ID><MODEL>WEM-IO</MODEL><MAC><%= "on-" & run %></MAC><IP>192.0.2.13</IP><VER>1</VER><R1>2</R1><R2>2</R2><ZONE_ID><%= "zone-" & run %></ZONE_ID><REC/></DATA></REPORT>.ToString())
+        End Using
+        Assert.StartsWith(" SUCCESS: MeterID: W-10", answer)
     End Sub
 
 End Class

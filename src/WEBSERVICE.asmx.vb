@@ -53,7 +53,6 @@ Public Class WebService1
     End Function
 
     Private Function fnc_Get_DR_DataTable(ByVal sqlString As String) As DataTable
-        Dim ds As New DataSet
         Dim dt As New DataTable
         Dim Conn_Str As String = fnc_Get_DemandResponse_DBConnectionString("DRConnectionString")
         Dim SQLConn = New SqlConnection(Conn_Str)
@@ -113,17 +112,16 @@ Public Class WebService1
 
     Private Sub WriteLog(ByVal filename As String, ByVal message As String)
         Dim sw As StreamWriter
-        Dim strFilePath As String = filename
 
         Try
-            If (System.IO.File.Exists(strFilePath)) Then
-                sw = System.IO.File.AppendText(strFilePath)
+            If (System.IO.File.Exists(filename)) Then
+                sw = System.IO.File.AppendText(filename)
                 sw.WriteLine("-------------------")
                 sw.WriteLine("Date :" & DateTime.Now)
                 sw.WriteLine(message)
                 sw.WriteLine()
             Else
-                sw = System.IO.File.CreateText(strFilePath)
+                sw = System.IO.File.CreateText(filename)
                 sw.WriteLine("-------------------")
                 sw.WriteLine("Date :" & DateTime.Now)
                 sw.WriteLine(message)
@@ -211,7 +209,6 @@ Skip_fnc_Process_SOAP:
         Dim X_DATA As XElement
         Dim Err_Msg As String
         Dim LP_CNT As Integer
-        Dim MI_CNT As Integer
         Dim x As XElement
 
         Try
@@ -225,7 +222,6 @@ Skip_fnc_Process_SOAP:
 
         X_DATA = x.Element("DATA")
         LP_CNT = X_DATA.Elements("REC").Count
-        MI_CNT = X_DATA.Elements("MI").Count
 
 
         If X_DATA.<MODEL>.Value = "WEM-IO" Then

@@ -266,13 +266,13 @@ Skip_fnc_Process_SOAP:
                         If Not ReadCheckDREnrollDR.Item("DR_EngagementRelay1Setting").Equals(DBNull.Value) Then
                             DR_Engage_Relay1_Val = ReadCheckDREnrollDR.Item("DR_EngagementRelay1Setting")
                         Else
-                            DR_Engage_Relay1_Val = 0
+                            DR_Engage_Relay1_Val = False
                         End If
 
                         If Not ReadCheckDREnrollDR.Item("DR_EngagementRelay2Setting").Equals(DBNull.Value) Then
                             DR_Engage_Relay2_Val = ReadCheckDREnrollDR.Item("DR_EngagementRelay2Setting")
                         Else
-                            DR_Engage_Relay2_Val = 0
+                            DR_Engage_Relay2_Val = False
                         End If
                     End If
 
